@@ -542,9 +542,8 @@ Public Class RDT
             If Works.Length > 4 AndAlso Not Works(4) = "" Then
                 outfile = Works(4)
             Else
-                ' The default output is the directory of the executing assembly's CodeBase plus
-                ' "\dir.txt".
-                outfile = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase) & "\dir.txt"
+                ' The default output is "\dir.txt" in the directory of the executing assembly's file.
+                outfile = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) & "\dir.txt"
             End If
 
             Dim DirList() As System.IO.FileSystemInfo

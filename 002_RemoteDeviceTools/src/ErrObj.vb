@@ -30,6 +30,9 @@ Public Enum ErrCodes
     PathTooLong = 701              ' The path is to long
     EAFehler = 702                 ' Input/Output-Error
     DirHasChanged = 703            ' The directory content has changed, the data has been discarded
+    LocalFileSystem = 704          ' The local output file could not be written
+    RDT_InvalidParam = 705         ' RDT.exe command not supported or its parameters incomplete
+    InternalError = 706            ' Unexpected exception inside RDT.exe
     FunctionNotSupported = 708     ' Function is not supported
     UnspecifiedError = 709         ' Exception error (see stacktrace)
     ''' <summary>

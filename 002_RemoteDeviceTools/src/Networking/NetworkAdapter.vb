@@ -139,7 +139,7 @@ Public Class NetworkAdapter
 
             s = System.Text.Encoding.ASCII.GetString(Data, 8, MAX_ADAPTER_NAME_LENGTH)
             pos = s.IndexOf(ControlChars.NullChar)
-            Return s.Substring(0, pos + 1)
+            Return s.Substring(0, pos)
         End Get
     End Property
 
@@ -150,7 +150,7 @@ Public Class NetworkAdapter
 
             s = System.Text.Encoding.ASCII.GetString(Data, DescriptionOffset, MAX_ADAPTER_NAME_LENGTH)
             pos = s.IndexOf(ControlChars.NullChar)
-            Return s.Substring(0, pos + 1)
+            Return s.Substring(0, pos)
         End Get
     End Property
 

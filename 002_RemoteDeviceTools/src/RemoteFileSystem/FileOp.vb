@@ -14,6 +14,12 @@ Public Class FileOp
         Size = 128
         Attributes = 256
         LastChange = 512
+        gfFiles = Files
+        gfDirectories = Directories
+        gfFileAttributes = Attributes
+        gfFileAttrReadOnly = Attributes
+        gfCreationTime = LastChange
+        gfAll = Size Or Attributes Or LastChange
     End Enum
 
     Public Shared Function Copy(ByVal Source As String, ByVal Target As String, ByVal Overwrite As Boolean) As ErrObj

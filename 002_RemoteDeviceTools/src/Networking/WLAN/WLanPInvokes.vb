@@ -25,7 +25,7 @@ Friend Class WLanPInvokes
     ''' </summary>
     <DllImport("wzcsapi.dll", EntryPoint:="WZCSetInterface", SetLastError:=True)> _
     Public Shared Function WZCSetInterface(ByVal pSrvAddr As String, ByVal dwInFlags As INTFFlags, _
-                                           ByRef pIntf As INTF_ENTRY, ByVal pdwOutFlags As Object) As Integer
+                                           ByRef pIntf As INTF_ENTRY, ByVal pdwOutFlags As IntPtr) As Integer
     End Function
 
 End Class
