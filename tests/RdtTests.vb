@@ -156,4 +156,16 @@ Public Class RdtTests
             Assert.NotEqual("a.txt" & vbTab & vbTab & vbTab, lines(1))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub MissingCredentialOrUnwritableListing_GiveTheirOwnCodes()
+        Using dev As New Device()
+            Assert.Equal(ErrCodes.LocalFileSystem, dev.Rdt("dir;" & dev.ShareUnc & ";;;" & dev.Local("none\dir.txt")))
+            Assert.Equal("Fehler beim Schreiben der Ausgabedatei " & dev.Local("none\dir.txt"), dev.ReadKey("ErrMsg"))
+
+            File.Delete(dev.Key("Username"))
+            Assert.Equal(ErrCodes.InternalError, dev.Rdt("status"))
+            Assert.StartsWith("Es konnten nicht alle Anmeldeinformationen", dev.ReadKey("ErrMsg"))
+        End Using
+    End Sub
 End Class
