@@ -528,18 +528,24 @@ int GetAdaptersInfo(uint8_t *buffer, int *size) {
     snprintf(base, sizeof base, "%s/Adapters", device_dir());
     struct dirent **list;
     int count = list_dirs(base, &list), shown = 0;
+    /* The positions of the adapters that are not switched off (Power 4). */
+    int *on = malloc(sizeof(int) * (count ? count : 1));
     for (int i = 0; i < count; i++) {
         adapter_dir(dir, list[i]->d_name);
-        if (read_int(dir, "Power", 0) != 4) shown++;
+        if (read_int(dir, "Power", 0) != 4) on[shown++] = i;
     }
-    if (!shown) { free_list(list, count); return 232; }
-    if (!buffer || *size < shown * 640) { *size = shown * 640; free_list(list, count); return 111; }
+    if (!shown || !buffer || *size < shown * 640) {
+        if (shown) *size = shown * 640;
+        free(on);
+        free_list(list, count);
+        return shown ? 111 : 232;
+    }
     if (!strings) strings = LocalAlloc(0, 65536);
     memset(buffer, 0, shown * 640);
-    uint8_t *rec = buffer;
-    for (int i = 0; i < count; i++) {
+    for (int n = 0; n < shown; n++) {
+        int i = on[n];
+        uint8_t *rec = buffer + n * 640;
         adapter_dir(dir, list[i]->d_name);
-        if (read_int(dir, "Power", 0) == 4) continue;
         int index = i + 1;
         memcpy(rec + 4, &index, 4);
         strncpy((char *)rec + 8, list[i]->d_name, 259);
@@ -564,8 +570,8 @@ int GetAdaptersInfo(uint8_t *buffer, int *size) {
             memcpy(rec + 424, &low, 4);
         }
         free(text);
-        rec += 640;
     }
+    free(on);
     free_list(list, count);
     *size = shown * 640;
     return 0;
@@ -617,23 +623,20 @@ int WZCQueryInterface(const char *server, uint32_t flags, INTF_ENTRY *e, uint32_
         char p[PATHLEN];
         snprintf(p, sizeof p, "%s/AccessPoints", dir);
         char *all = read_file(p, NULL);
-        int count = 0;
-        for (char *line = all; line && *line; line += strcspn(line, "\n") + (line[strcspn(line, "\n")] ? 1 : 0))
-            if (strcspn(line, "\r\n")) count++;
-        int len = 8 + count * 180;
-        uint8_t *list = LocalAlloc(0x40, len);
-        memcpy(list, &count, 4);
-        uint8_t *cfg = list + 8;
-        for (char *line = all; line && *line; line += strcspn(line, "\n") + (line[strcspn(line, "\n")] ? 1 : 0)) {
-            int ssidLen = strcspn(line, "\r\n"), size = 180, infra = 1;
-            if (!ssidLen) continue;
-            if (ssidLen > 32) ssidLen = 32;
+        int lines = 1, count = 0;
+        for (char *c = all; c && *c; c++) lines += *c == '\n';
+        uint8_t *list = LocalAlloc(0x40, 8 + lines * 180);
+        /* One WZC_WLAN_CONFIG a non-empty line: its size, the SSID and infrastructure mode. */
+        for (char *ssid = all ? strtok(all, "\r\n") : NULL; ssid; ssid = strtok(NULL, "\r\n")) {
+            uint8_t *cfg = list + 8 + count++ * 180;
+            int ssidLen = strlen(ssid) > 32 ? 32 : strlen(ssid), size = 180, infra = 1;
             memcpy(cfg, &size, 4);
             memcpy(cfg + 16, &ssidLen, 4);
-            memcpy(cfg + 20, line, ssidLen);
+            memcpy(cfg + 20, ssid, ssidLen);
             memcpy(cfg + 96, &infra, 4);
-            cfg += 180;
         }
+        memcpy(list, &count, 4);
+        int len = 8 + count * 180;
         free(all);
         e->ptr_rdBSSIDList = list;
         e->cb_rdBSSIDList = len;
