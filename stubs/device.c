@@ -705,11 +705,11 @@ int RasGetConnectStatus(int handle, uint8_t *status) {
     int state = read_int(dir, "State", 0);
     memcpy(status + 4, &state, 4);
     uint16_t text[129];
-    char *value = read_value(dir, "DeviceName");
+    char *value = read_value(dir, "DeviceType");
     utf8_to_u16(value ? value : "", text, 17);
     memcpy(status + 12, text, 34);
     free(value);
-    value = read_value(dir, "DeviceType");
+    value = read_value(dir, "DeviceName");
     utf8_to_u16(value ? value : "", text, 129);
     memcpy(status + 46, text, 258);
     free(value);

@@ -88,6 +88,11 @@ Public Class LibraryTests
             Next
             status.EndWatchStatus()
             Assert.Equal(New Integer() {ErrCodes.NoError, ErrCodes.BadNetName}, Assert.Single(changes))
+
+            ' Watching starts again after it ended.
+            Directory.CreateDirectory(dev.Share)
+            status.StartWatchStatus()
+            status.EndWatchStatus()
         End Using
     End Sub
 

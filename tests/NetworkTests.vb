@@ -77,6 +77,10 @@ Public Class NetworkTests
             dev.AddAdapter("ETH3", Ethernet, "0.0.0.0")
             dev.AddAdapter("WLAN1", Ethernet, "192.0.2.20", "00:1B:2C:3D:4E:5F")
             Assert.Equal(New String() {"ETH1", "WLAN1"}, Network.GetConnectedAdapter().Select(Function(a) a.Name).ToArray())
+
+            Directory.Delete(Path.Combine(dev.Dir, "Adapters", "ETH1"), True)
+            Directory.Delete(Path.Combine(dev.Dir, "Adapters", "WLAN1"), True)
+            Assert.Empty(Network.GetConnectedAdapter())
         End Using
     End Sub
 
@@ -98,6 +102,11 @@ Public Class NetworkTests
             Assert.Equal(New Byte() {0, &H1B, &H2C, &H3D, &H4E, &H5F}, wlan.GetApMAC())
             Assert.Equal(3, wlan.CountAccessPoints())
             Assert.Equal(WlanConnectionStatus.WlanFound, Network.GetWlanStatus())
+
+            ' Once the wireless service no longer knows the adapter, its query fails: no access point.
+            File.Delete(Path.Combine(dev.Dir, "Adapters", "WLAN1", "BSSID"))
+            Assert.False(wlan.IsConnected())
+            Assert.Empty(wlan.GetApMAC())
         End Using
     End Sub
 

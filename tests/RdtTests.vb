@@ -59,6 +59,9 @@ Public Class RdtTests
         Using dev As New Device()
             Assert.Equal(ErrCodes.NoError, dev.Rdt("md;" & dev.ShareUnc & ";Ordner3\Sub1\Sub2"))
             Assert.True(Directory.Exists(Path.Combine(dev.Share, "Ordner3", "Sub1", "Sub2")))
+            ' A leading backslash on the new name is dropped.
+            Assert.Equal(ErrCodes.NoError, dev.Rdt("md;" & dev.ShareUnc & ";\Ordner4"))
+            Assert.True(Directory.Exists(Path.Combine(dev.Share, "Ordner4")))
         End Using
     End Sub
 

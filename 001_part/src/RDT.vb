@@ -561,12 +561,14 @@ Public Class RDT
             End Try
             ' output file
             Try
-                ' FileMode.Create replaces an existing output file. On any failure the exception
-                ' text is dropped and only the output path is reported, with code LocalFileSystem.
-                Dim FS As FileStream = New FileStream(outfile, FileMode.Create)
-                Dim SW As StreamWriter = New StreamWriter(FS)
-                SW.Write(sDirInfos)
-                SW.Close()
+                ' FileMode.Create replaces an existing output file. On any failure the file is
+                ' closed, the exception text is dropped and only the output path is reported, with
+                ' code LocalFileSystem.
+                Using FS As FileStream = New FileStream(outfile, FileMode.Create)
+                    Dim SW As StreamWriter = New StreamWriter(FS)
+                    SW.Write(sDirInfos)
+                    SW.Close()
+                End Using
             Catch ex As Exception
                 ParseCmdLine = New ErrObj(ErrCodes.LocalFileSystem, "Fehler beim Schreiben der Ausgabedatei " & outfile)
                 Exit Function
@@ -622,17 +624,19 @@ Public Class RDT
         ' ErrMsg is written only after RetVal succeeded. RetVal holds Err as a 4-byte REG_DWORD.
         If (lretval = 0) Then
             '   ErrMsg
-            lretval = RegSetValueEx(hKey, "ErrMsg", 0, REG_SZ, System.Text.Encoding.Unicode.GetBytes(EO.ErrMsg), System.Text.Encoding.Unicode.GetByteCount(EO.ErrMsg))
+            lretval = RegSetValueEx(hKey, "ErrMsg", 0, REG_SZ, System.Text.Encoding.Unicode.GetBytes(EO.ErrMsg & ControlChars.NullChar), System.Text.Encoding.Unicode.GetByteCount(EO.ErrMsg & ControlChars.NullChar))
 
-            ' The ErrMsg size is its UTF-16 byte count without a terminating null; for example,
-            ' "Fehler" gives 12 bytes.
+            ' The ErrMsg size is its UTF-16 byte count with the terminating null; for example,
+            ' "Fehler" gives 14 bytes.
             If (lretval = 0) Then
                 lretval = RegCloseKey(hKey)
             Else
                 MsgBox("Fehler beim Schreiben in die Registry: " & vbCrLf & "ErrMsg" & " = " & EO.ErrMsg, vbCritical, "Fehler")
+                RegCloseKey(hKey)
             End If
         Else
             MsgBox("Fehler beim Schreiben in die Registry: " & vbCrLf & "RetVal" & " = " & EO.Err, vbCritical, "Fehler")
+            RegCloseKey(hKey)
         End If
 
     End Sub

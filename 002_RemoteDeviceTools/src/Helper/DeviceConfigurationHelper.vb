@@ -14,8 +14,10 @@ Friend Class DeviceConfigurationHelper
     Public Shared Sub ProcessXML(ByVal Xml As String)
         Dim xmlStr As Byte() = (New System.Text.UnicodeEncoding()).GetBytes(Xml)
         Dim Pointer As IntPtr = MarshalHelper.ByteArr2IntPtr(xmlStr)
-        Dim retVal As Integer = DMProcessConfigXML(Pointer, 1, New IntPtr)
+        Dim PointerOut As New IntPtr
+        Dim retVal As Integer = DMProcessConfigXML(Pointer, 1, PointerOut)
         MarshalHelper.FreeMem(Pointer)
+        MarshalHelper.FreeMem(PointerOut)
         If retVal <> 0 Then Throw New ErrObjException(New ErrObj(retVal, "Konfiguration(XML)"))
     End Sub
 

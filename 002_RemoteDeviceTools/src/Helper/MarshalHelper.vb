@@ -19,11 +19,11 @@ Friend Class MarshalHelper
     End Function
 
     ''' <summary>
-    ''' Copies the bytes as they are and adds no terminator. The caller frees the block with
-    ''' FreeMem.
+    ''' Copies the bytes into a block two bytes longer, so two zero bytes end it, as a UTF-16
+    ''' string needs. The caller frees the block with FreeMem.
     ''' </summary>
     Public Shared Function ByteArr2IntPtr(ByVal ByteArr As Byte()) As IntPtr
-        Dim pointer As IntPtr = LocalAlloc(LPTR, ByteArr.Length)
+        Dim pointer As IntPtr = LocalAlloc(LPTR, ByteArr.Length + 2)
         Runtime.InteropServices.Marshal.Copy(ByteArr, 0, pointer, ByteArr.Length)
         Return pointer
     End Function

@@ -191,11 +191,8 @@ Public Class Network
             End If
         Next
 
-        ' With no match the array is not trimmed, so it keeps its full length with every element
-        ' Nothing.
-        If o > 0 Then
-            ReDim Preserve ConAdapterArr(o - 1)
-        End If
+        ' Trims the array to the number found. With none found, the result is an empty array.
+        ReDim Preserve ConAdapterArr(o - 1)
 
         Return ConAdapterArr
     End Function

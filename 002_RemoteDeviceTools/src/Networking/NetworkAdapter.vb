@@ -148,7 +148,7 @@ Public Class NetworkAdapter
             Dim s As String
             Dim pos As Integer
 
-            s = System.Text.Encoding.ASCII.GetString(Data, DescriptionOffset, MAX_ADAPTER_NAME_LENGTH)
+            s = System.Text.Encoding.ASCII.GetString(Data, DescriptionOffset, MAX_ADAPTER_DESCRIPTION_LENGTH + 4)
             pos = s.IndexOf(ControlChars.NullChar)
             Return s.Substring(0, pos)
         End Get

@@ -5,10 +5,10 @@ Public Class NetworkStatus
     Dim Username As String
     Dim Password As String
     ''' <summary>
-    ''' Built once per instance and a thread can start only once, so watching can start only once
-    ''' per instance.
+    ''' A thread can start only once, so each StartWatchStatus builds a new one. It is a background
+    ''' thread, so it does not keep the application running.
     ''' </summary>
-    Dim PollThread As New Threading.Thread(AddressOf PollStatus)
+    Dim PollThread As Threading.Thread
     Dim LastStatus As ErrObj
     Dim Polling As Boolean = False
 
@@ -46,6 +46,8 @@ Public Class NetworkStatus
             Polling = True
             ' Baseline set before the thread starts, so the first event fires only on a change.
             LastStatus = GetStatus()
+            PollThread = New Threading.Thread(AddressOf PollStatus)
+            PollThread.IsBackground = True
             PollThread.Start()
         End If
     End Sub

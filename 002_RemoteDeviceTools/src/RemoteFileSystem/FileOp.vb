@@ -54,7 +54,7 @@ Public Class FileOp
 
             'cop Datei kopieren
             'Ziel hat bereits die cop Datei erzeugt -> zielordner ermitteln, um absoluten rename Pfad zu erzeugen
-            Dim tmpTarget As String = Path.GetFileNameWithoutExtension(Target) & ".tmp"
+            Dim tmpTarget As String = Path.GetFileName(Target) & ".tmp"
             Dim targetdir As String = Path.GetDirectoryName(Target)
             If (targetdir.EndsWith("\") = False) Then
                 targetdir += "\"
@@ -287,7 +287,7 @@ Public Class FileOp
             End If
 
             'newdir kann /aaa /aaa/ sein, führende slashes entfernen, nachlaufende würden keinen Erfolg bringen und exeption Fehler Datei existiert schon, auch ordner
-            NewDir = NewDir.TrimEnd("\"c)
+            NewDir = NewDir.Trim("\"c)
             If NewDir = "" Then
                 Return New ErrObj(ErrCodes.InvalidParameter)
             End If
@@ -445,7 +445,11 @@ Public Class FileOp
                     If Retry Then 'hier wird snapshopp festigkeit ahngenommen oder gefordert
                         Retry = False
                         fsis = Nothing
-                        Return GetDirInfo(DirPath, Filter, Flags)
+                        Try
+                            Return GetDirInfo(DirPath, Filter, Flags)
+                        Finally
+                            Retry = True
+                        End Try
 
                     Else
                         Retry = True

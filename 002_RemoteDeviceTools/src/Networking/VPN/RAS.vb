@@ -119,8 +119,8 @@ Namespace Networking.VPN
     End Class
 
     ''' <summary>
-    ''' A 304-byte status record. The state is at offset 4, followed by two UTF-16 strings at
-    ''' offsets 12 and 46.
+    ''' A 304-byte status record. The state is at offset 4, followed by two UTF-16 strings: the
+    ''' device type at offset 12 and the device name at 46.
     ''' </summary>
     Friend Class RASCONNSTATUS
         Public Const Size As Integer = 304
@@ -142,8 +142,8 @@ Namespace Networking.VPN
                 Dim s As String
                 Dim pos As Integer
 
-                ' Reads 17 UTF-16 characters and cuts them at the first null.
-                s = System.Text.Encoding.Unicode.GetString(data, 12, 34)
+                ' Reads 129 UTF-16 characters and cuts them at the first null.
+                s = System.Text.Encoding.Unicode.GetString(data, 46, 258)
                 pos = s.IndexOf(ControlChars.NullChar)
                 s = s.Substring(0, pos)
                 Return s
@@ -155,8 +155,8 @@ Namespace Networking.VPN
                 Dim s As String
                 Dim pos As Integer
 
-                ' Reads 129 UTF-16 characters and cuts them at the first null.
-                s = System.Text.Encoding.Unicode.GetString(data, 46, 258)
+                ' Reads 17 UTF-16 characters and cuts them at the first null.
+                s = System.Text.Encoding.Unicode.GetString(data, 12, 34)
                 pos = s.IndexOf(ControlChars.NullChar)
                 s = s.Substring(0, pos)
                 Return s

@@ -39,12 +39,15 @@ Namespace Networking.WLAN
             pStruct.NetworkAdapterName = Me.Name
 
             Dim RetVal As Integer = WLanPInvokes.WZCQueryInterface(Nothing, INTFFlags.INTF_BSSID Or INTFFlags.INTF_LIST_SCAN, pStruct, Flags)
+            If RetVal <> 0 Then pStruct.cb_rdBSSID = 0
 
-            ' Sized from the byte count WZC reported. With cb_rdBSSID = 0 this gives an empty
-            ' array.
+            ' Sized from the byte count WZC reported. A failed query or cb_rdBSSID = 0 gives an
+            ' empty array.
             Dim rgData(pStruct.cb_rdBSSID - 1) As Byte
 
-            Marshal.Copy(pStruct.ptr_rdBSSID, rgData, 0, pStruct.cb_rdBSSID)
+            If pStruct.cb_rdBSSID > 0 Then Marshal.Copy(pStruct.ptr_rdBSSID, rgData, 0, pStruct.cb_rdBSSID)
+            ' Frees the buffers WZC filled and the adapter name.
+            pStruct.CleanUpPtrs()
             Return rgData
         End Function
 
@@ -59,6 +62,8 @@ Namespace Networking.WLAN
             pStruct.NetworkAdapterName = Me.Name
 
             Dim RetVal As Integer = WLanPInvokes.WZCQueryInterface(Nothing, INTFFlags.INTF_BSSIDLIST Or INTFFlags.INTF_LIST_SCAN, pStruct, Flags)
+            ' Frees the buffers WZC filled and the adapter name; only the length is read below.
+            pStruct.CleanUpPtrs()
 
             ' Example: a 548-byte list gives (548 - 8) / 180 = 3. CInt rounds the quotient rather
             ' than truncating it.
@@ -212,7 +217,7 @@ Namespace Networking.WLAN
                     End If
 
                     BitConverter.GetBytes(ssidLength).CopyTo(Data, offSSIDlength)
-                    Encoding.ASCII.GetBytes(Value).CopyTo(Me.Data, offSSID)
+                    Encoding.ASCII.GetBytes(Value, 0, ssidLength, Me.Data, offSSID)
                 End Set
             End Property
 
