@@ -604,16 +604,16 @@ Public Class RDT
     Private Shared Sub WriteErrObj2Reg(ByVal EO As ErrObj)
         Dim hKey As Integer
         Dim lretval As Integer
-        Dim Article As String
+        Dim SubKey As String
 
         '   Schlüssel öffnen
-        Article = "\Software\IxveVik\GEHAMOBILE\RDT"
+        SubKey = "\Software\IxveVik\GEHAMOBILE\RDT"
         ' The key is only opened, not created, so it must already exist. Otherwise a message box
         ' is shown and neither value is written.
-        lretval = RegOpenKeyEx(HKEY_CURRENT_USER, Article, 0&, 0&, hKey)
+        lretval = RegOpenKeyEx(HKEY_CURRENT_USER, SubKey, 0&, 0&, hKey)
 
         If (lretval <> 0) Then
-            MsgBox("Der Registry-Schlüssel konnte nicht geöffnet werden: " & vbCrLf & Article, vbCritical + vbOKOnly, "Fehler")
+            MsgBox("Der Registry-Schlüssel konnte nicht geöffnet werden: " & vbCrLf & SubKey, vbCritical + vbOKOnly, "Fehler")
             Exit Sub
         End If
 

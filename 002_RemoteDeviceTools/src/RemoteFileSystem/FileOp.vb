@@ -297,9 +297,9 @@ Public Class FileOp
                 Return New ErrObj(ErrCodes.PathNotFound)
             End If
 
-            Dim nd As String = ParentDirectory & "\" & NewDir.TrimStart("\"c)
-            Dim ND2 As New IO.DirectoryInfo(nd)
-            If ND2.Exists Then
+            Dim newDirPath As String = ParentDirectory & "\" & NewDir.TrimStart("\"c)
+            Dim newDirInfo As New IO.DirectoryInfo(newDirPath)
+            If newDirInfo.Exists Then
                 Return New ErrObj(ErrCodes.NoError)
             End If
 

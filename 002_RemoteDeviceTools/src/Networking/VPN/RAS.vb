@@ -175,22 +175,22 @@ Namespace Networking.VPN
             Try
 
                 Dim Connectionlist As RasConnList = RasConnList.GetRasConnList
-                Dim CArr() As RASCONN = Connectionlist.GetRasConnArrays
-                Dim sp As RASCONN
+                Dim ConnArr() As RASCONN = Connectionlist.GetRasConnArrays
+                Dim Conn As RASCONN
 
-                For Each sp In CArr
-                    Dim spstat As RASCONNSTATUS = sp.GetRasConnStatus
+                For Each Conn In ConnArr
+                    Dim ConnStatus As RASCONNSTATUS = Conn.GetRasConnStatus
 
-                    If Not IsNothing(spstat) Then
-                        If Adapter.Name = spstat.DeviceName Then
+                    If Not IsNothing(ConnStatus) Then
+                        If Adapter.Name = ConnStatus.DeviceName Then
 
-                            If spstat.DeviceType = "vpn" Then
+                            If ConnStatus.DeviceType = "vpn" Then
                                 Return NetworkType.VPN
-                            ElseIf spstat.DeviceType = "modem" Then
+                            ElseIf ConnStatus.DeviceType = "modem" Then
                                 Return NetworkType.CellularPhone
                             End If
 
-                        ElseIf Adapter.Name.ToString = spstat.DeviceType.ToString() And String.Compare(spstat.DeviceName, "modem") = 0 Then
+                        ElseIf Adapter.Name.ToString = ConnStatus.DeviceType.ToString() And String.Compare(ConnStatus.DeviceName, "modem") = 0 Then
                             Return NetworkType.CellularPhone
                         End If
                     End If
@@ -210,21 +210,21 @@ Namespace Networking.VPN
             Dim CellPhoneConState As Boolean = False
 
             Dim Connectionlist As RasConnList = RasConnList.GetRasConnList
-            Dim CArr() As RASCONN = Connectionlist.GetRasConnArrays
-            Dim sp As RASCONN
+            Dim ConnArr() As RASCONN = Connectionlist.GetRasConnArrays
+            Dim Conn As RASCONN
 
-            For Each sp In CArr
-                Dim spstat As RASCONNSTATUS = sp.GetRasConnStatus
+            For Each Conn In ConnArr
+                Dim ConnStatus As RASCONNSTATUS = Conn.GetRasConnStatus
 
-                If Not IsNothing(spstat) Then
+                If Not IsNothing(ConnStatus) Then
                     ' &H2000 is the RAS connected state, so connections that are still dialing are
                     ' ignored.
-                    If spstat.State = &H2000 Then
-                        If spstat.DeviceType = "vpn" OrElse _
-                           spstat.DeviceName = "vpn" Then
+                    If ConnStatus.State = &H2000 Then
+                        If ConnStatus.DeviceType = "vpn" OrElse _
+                           ConnStatus.DeviceName = "vpn" Then
                             VpnConState = True
-                        ElseIf spstat.DeviceType = "modem" OrElse _
-                               spstat.DeviceName = "modem" Then
+                        ElseIf ConnStatus.DeviceType = "modem" OrElse _
+                               ConnStatus.DeviceName = "modem" Then
                             CellPhoneConState = True
                         End If
                     End If

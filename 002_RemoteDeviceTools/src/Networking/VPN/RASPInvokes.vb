@@ -6,11 +6,11 @@ Friend Class RASPInvokes
 
 
     ''' <summary>
-    ''' ptrSize carries the buffer size in bytes on the way in and the byte count on the way out.
-    ''' ptrconnections receives the number of entries.
+    ''' BufferSize carries the buffer size in bytes on the way in and the byte count on the way out.
+    ''' ConnectionCount receives the number of entries.
     ''' </summary>
     <DllImport("coredll.dll", EntryPoint:="RasEnumConnections")> _
-    Public Shared Function RasEnumConnections(ByVal RasCArr As IntPtr, ByRef ptrSize As Integer, ByRef ptrconnections As Integer) As Int32
+    Public Shared Function RasEnumConnections(ByVal RasConnBuffer As IntPtr, ByRef BufferSize As Integer, ByRef ConnectionCount As Integer) As Int32
     End Function
 
     <DllImport("coredll.dll", EntryPoint:="RasGetConnectStatus")> _

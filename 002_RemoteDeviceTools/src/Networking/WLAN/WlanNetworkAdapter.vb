@@ -33,21 +33,21 @@ Namespace Networking.WLAN
         ''' as reported by WZC.
         ''' </summary>
         Public Function GetApMAC() As Byte()
-            Dim pStruct As INTF_ENTRY
+            Dim Entry As INTF_ENTRY
             Dim Flags As INTFFlags
             Flags = 0
-            pStruct.NetworkAdapterName = Me.Name
+            Entry.NetworkAdapterName = Me.Name
 
-            Dim RetVal As Integer = WLanPInvokes.WZCQueryInterface(Nothing, INTFFlags.INTF_BSSID Or INTFFlags.INTF_LIST_SCAN, pStruct, Flags)
-            If RetVal <> 0 Then pStruct.cb_rdBSSID = 0
+            Dim RetVal As Integer = WLanPInvokes.WZCQueryInterface(Nothing, INTFFlags.INTF_BSSID Or INTFFlags.INTF_LIST_SCAN, Entry, Flags)
+            If RetVal <> 0 Then Entry.cb_rdBSSID = 0
 
             ' Sized from the byte count WZC reported. A failed query or cb_rdBSSID = 0 gives an
             ' empty array.
-            Dim rgData(pStruct.cb_rdBSSID - 1) As Byte
+            Dim rgData(Entry.cb_rdBSSID - 1) As Byte
 
-            If pStruct.cb_rdBSSID > 0 Then Marshal.Copy(pStruct.ptr_rdBSSID, rgData, 0, pStruct.cb_rdBSSID)
+            If Entry.cb_rdBSSID > 0 Then Marshal.Copy(Entry.ptr_rdBSSID, rgData, 0, Entry.cb_rdBSSID)
             ' Frees the buffers WZC filled and the adapter name.
-            pStruct.CleanUpPtrs()
+            Entry.CleanUpPtrs()
             Return rgData
         End Function
 
@@ -56,18 +56,18 @@ Namespace Networking.WLAN
         ''' 180-byte entries.
         ''' </summary>
         Public Function CountAccessPoints() As Integer
-            Dim pStruct As INTF_ENTRY
+            Dim Entry As INTF_ENTRY
             Dim Flags As INTFFlags
             Flags = 0
-            pStruct.NetworkAdapterName = Me.Name
+            Entry.NetworkAdapterName = Me.Name
 
-            Dim RetVal As Integer = WLanPInvokes.WZCQueryInterface(Nothing, INTFFlags.INTF_BSSIDLIST Or INTFFlags.INTF_LIST_SCAN, pStruct, Flags)
+            Dim RetVal As Integer = WLanPInvokes.WZCQueryInterface(Nothing, INTFFlags.INTF_BSSIDLIST Or INTFFlags.INTF_LIST_SCAN, Entry, Flags)
             ' Frees the buffers WZC filled and the adapter name; only the length is read below.
-            pStruct.CleanUpPtrs()
+            Entry.CleanUpPtrs()
 
             ' Example: a 548-byte list gives (548 - 8) / 180 = 3. CInt rounds the quotient rather
             ' than truncating it.
-            Return CInt((pStruct.cb_rdBSSIDList - 8) / 180)
+            Return CInt((Entry.cb_rdBSSIDList - 8) / 180)
         End Function
 
         ''' <summary>
@@ -75,18 +75,18 @@ Namespace Networking.WLAN
         ''' same SSID, then writes the list back with INTF_PREFLIST.
         ''' </summary>
         Public Sub CreateConnection(ByVal Configuration As WirelessConfiguration)
-            Dim pStruct As New WZC_WLAN_CONFIG
-            Dim MyStruct As INTF_ENTRY
+            Dim Config As New WZC_WLAN_CONFIG
+            Dim Entry As INTF_ENTRY
             Dim Flags As INTFFlags
             Dim RetVal As Integer
 
             Try
-                pStruct.SSID = Configuration.SSID
-                pStruct.AuthentificationMode = Configuration.AuthentificationMode
+                Config.SSID = Configuration.SSID
+                Config.AuthentificationMode = Configuration.AuthentificationMode
                 ' The key is always marked as present. The 40-bit flag is added below, and only
                 ' for 5-byte keys.
-                pStruct.Flags = CtlFlags.WZCCTL_WEPK_PRESENT Or CtlFlags.WZCCTL_WEPK_XFORMAT
-                pStruct.InfrastructureMode = Configuration.InfrastructureMode
+                Config.Flags = CtlFlags.WZCCTL_WEPK_PRESENT Or CtlFlags.WZCCTL_WEPK_XFORMAT
+                Config.InfrastructureMode = Configuration.InfrastructureMode
             Catch ex As Exception
                 Throw New Exception("'CreateConnection': Fehler beim Belegen der Datenstruktur WZC_WLAN_CONFIG!", ex)
             End Try
@@ -98,17 +98,17 @@ Namespace Networking.WLAN
                 Throw New ArgumentException("Ungültige Länge des Schlüssels: " + Configuration.WEPKey.Length.ToString + " Byte! Es werden nur Schlüssellängen von 5 oder 13 Byte unterstützt! ", "WEPKey")
             Else
                 If Configuration.WEPKey.Length = 5 Then
-                    pStruct.Flags = pStruct.Flags Or CtlFlags.WZCCTL_WEPK_40BLEN
+                    Config.Flags = Config.Flags Or CtlFlags.WZCCTL_WEPK_40BLEN
                 End If
             End If
-            pStruct.KeyLength = Configuration.WEPKey.Length
+            Config.KeyLength = Configuration.WEPKey.Length
 
             Try
                 ' KeyMaterial holds the output of GenerateKey, not the raw key. KeyLength above
                 ' still matches, because GenerateKey keeps the length.
-                pStruct.KeyMaterial = GenerateKey(Configuration.WEPKey)
-                pStruct.MACAdr = MACAdr
-                pStruct.Privacy = WEPStatus.Ndis802_11WEPEnabled
+                Config.KeyMaterial = GenerateKey(Configuration.WEPKey)
+                Config.MACAdr = MACAdr
+                Config.Privacy = WEPStatus.Ndis802_11WEPEnabled
             Catch ex As Exception
                 Throw New Exception("'CreateConnection': Fehler beim Belegen der Datenstruktur WZC_WLAN_CONFIG!", ex)
             End Try
@@ -116,16 +116,16 @@ Namespace Networking.WLAN
             Flags = 0
 
             Try
-                MyStruct.NetworkAdapterName = Me.Name
+                Entry.NetworkAdapterName = Me.Name
                 ' The current state, including the existing preferred list, must be read first.
                 ' AddConfig builds on ptr_rdStSSIDList from this query, so without it the list
                 ' would be replaced by this one entry.
-                RetVal = WLanPInvokes.WZCQueryInterface(Nothing, INTFFlags.INTF_ALL, MyStruct, Flags)
+                RetVal = WLanPInvokes.WZCQueryInterface(Nothing, INTFFlags.INTF_ALL, Entry, Flags)
                 If RetVal <> 0 Then
                     Throw New ErrObjException(New ErrObj(RetVal, "Wlan konfigurieren (QueryInterface)"))
                 End If
-                MyStruct.AddConfig(pStruct)
-                RetVal = WLanPInvokes.WZCSetInterface(Nothing, INTFFlags.INTF_PREFLIST, MyStruct, Nothing)
+                Entry.AddConfig(Config)
+                RetVal = WLanPInvokes.WZCSetInterface(Nothing, INTFFlags.INTF_PREFLIST, Entry, Nothing)
                 If RetVal <> 0 Then
                     Throw New ErrObjException(New ErrObj(RetVal, "WLan konfigurieren"))
                 End If
@@ -134,7 +134,7 @@ Namespace Networking.WLAN
             Finally
                 ' Runs on success and on failure. It frees the buffers WZC filled as well as those
                 ' allocated by NetworkAdapterName and AddConfig.
-                MyStruct.CleanUpPtrs()
+                Entry.CleanUpPtrs()
             End Try
         End Sub
 
