@@ -15,7 +15,7 @@ Friend Class DeviceConfigurationHelper
         Dim xmlStr As Byte() = (New System.Text.UnicodeEncoding()).GetBytes(Xml)
         Dim Pointer As IntPtr = MarshalHelper.ByteArr2IntPtr(xmlStr)
         Dim PointerOut As New IntPtr
-        Dim retVal As Integer = DMProcessConfigXML(Pointer, 1, PointerOut)
+        Dim retVal As Integer = DMProcessConfigXML(Pointer, PROCESSMSG, PointerOut)
         MarshalHelper.FreeMem(Pointer)
         MarshalHelper.FreeMem(PointerOut)
         If retVal <> 0 Then Throw New ErrObjException(New ErrObj(retVal, "Konfiguration(XML)"))
@@ -25,7 +25,6 @@ Friend Class DeviceConfigurationHelper
         Dim xmlStr As Byte() = (New System.Text.UnicodeEncoding()).GetBytes(QueryXMLString)
         Dim PointerIn As IntPtr = MarshalHelper.ByteArr2IntPtr(xmlStr)
         Dim PointerOut As New IntPtr
-        ' PROCESSMSG is 1, the same flag ProcessXML passes.
         Dim retVal As Integer = DMProcessConfigXML(PointerIn, PROCESSMSG, PointerOut)
         ' The input is freed before the result check, so it is released on both paths.
         MarshalHelper.FreeMem(PointerIn)

@@ -18,11 +18,11 @@ Public Class NetworkAdapter
     ''' 412, the type at 416, the DHCP flag at 420 and the current-address pointer at 424.
     ''' </summary>
     Protected Const NameOffset As Integer = 8
-    Protected Const DescriptionOffset As Integer = 8 + 260
-    Protected Const MACAdrOffset As Integer = 8 + 260 + 132 + 4
-    Protected Const IndexOffset As Integer = 404 + 8
-    Protected Const TypeOffset As Integer = 408 + 8
-    Protected Const DHCPEnabledOffset As Integer = 412 + 8
+    Protected Const DescriptionOffset As Integer = NameOffset + MAX_ADAPTER_NAME_LENGTH + 4
+    Protected Const MACAdrOffset As Integer = DescriptionOffset + MAX_ADAPTER_DESCRIPTION_LENGTH + 4 + 4
+    Protected Const IndexOffset As Integer = MACAdrOffset + MAX_ADAPTER_ADDRESS_LENGTH
+    Protected Const TypeOffset As Integer = IndexOffset + 4
+    Protected Const DHCPEnabledOffset As Integer = TypeOffset + 4
     Protected IpAdr As System.Net.IPAddress
     Protected Const CurrentIpAdrOffset As Integer = 424
 
@@ -137,7 +137,7 @@ Public Class NetworkAdapter
             Dim s As String
             Dim pos As Integer
 
-            s = System.Text.Encoding.ASCII.GetString(Data, 8, MAX_ADAPTER_NAME_LENGTH)
+            s = System.Text.Encoding.ASCII.GetString(Data, NameOffset, MAX_ADAPTER_NAME_LENGTH)
             pos = s.IndexOf(ControlChars.NullChar)
             Return s.Substring(0, pos)
         End Get

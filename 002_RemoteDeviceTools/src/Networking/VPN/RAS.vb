@@ -59,8 +59,8 @@ Namespace Networking.VPN
                 Dim b() As Byte
 
                 For i = 0 To Array_count - 1
-                    ReDim b(51)
-                    Array.Copy(data, (0 + i * RASCONN.Size), b, 0, RASCONN.Size)
+                    ReDim b(RASCONN.Size - 1)
+                    Array.Copy(data, i * RASCONN.Size, b, 0, RASCONN.Size)
                     Result(i) = New RASCONN(b)
                 Next
             End If
@@ -102,12 +102,12 @@ Namespace Networking.VPN
         Public Function GetRasConnStatus() As RASCONNSTATUS
             Dim res As Integer
             Dim ptr As IntPtr
-            Dim StatusData(303) As Byte
-            BitConverter.GetBytes(304).CopyTo(StatusData, 0)
+            Dim StatusData(RASCONNSTATUS.Size - 1) As Byte
+            BitConverter.GetBytes(RASCONNSTATUS.Size).CopyTo(StatusData, 0)
             ptr = Helper.MarshalHelper.ByteArr2IntPtr(StatusData)
             Try
                 res = RASPInvokes.RasGetConnectStatus(hConn, ptr)
-                System.Runtime.InteropServices.Marshal.Copy(ptr, StatusData, 0, 304)
+                System.Runtime.InteropServices.Marshal.Copy(ptr, StatusData, 0, RASCONNSTATUS.Size)
             Catch ex As System.Exception
                 Return Nothing
             Finally

@@ -56,36 +56,36 @@ Namespace Networking.WLAN
             Dim NewBytes() As Byte
             If Me.ptr_rdStSSIDList.ToInt32 = 0 Then
                 ' This is the first config to be added
-                ReDim NewBytes(187)
-                Array.Copy(Config.Data, 0, NewBytes, 8, 180)
+                ReDim NewBytes(8 + WLanNetworkAdapter.WZC_WLAN_CONFIG.size - 1)
+                Array.Copy(Config.Data, 0, NewBytes, 8, WLanNetworkAdapter.WZC_WLAN_CONFIG.size)
                 NewBytes(0) = 1
             Else
                 ReDim NewBytes(Me.cb_rdStSSIDList - 1)
                 Marshal.Copy(Me.ptr_rdStSSIDList, NewBytes, 0, Me.cb_rdStSSIDList)
 
-                Dim ConfigCount As Integer = CInt((Me.cb_rdStSSIDList - 8) / 180)
+                Dim ConfigCount As Integer = CInt((Me.cb_rdStSSIDList - 8) / WLanNetworkAdapter.WZC_WLAN_CONFIG.size)
 
                 Dim TempConfig As New WLanNetworkAdapter.WZC_WLAN_CONFIG
-                Dim TempBytes(179) As Byte
+                Dim TempBytes(WLanNetworkAdapter.WZC_WLAN_CONFIG.size - 1) As Byte
                 Dim i As Integer
                 Dim index As Integer
                 Dim Replaced As Boolean
                 For i = 0 To ConfigCount - 1
-                    Array.Copy(NewBytes, 8 + i * 180, TempBytes, 0, 180)
+                    Array.Copy(NewBytes, 8 + i * WLanNetworkAdapter.WZC_WLAN_CONFIG.size, TempBytes, 0, WLanNetworkAdapter.WZC_WLAN_CONFIG.size)
                     ' TempConfig reads TempBytes directly, and that array is refilled on each
                     ' pass, so the SSID comparison must happen before the next copy.
                     TempConfig.Data = TempBytes
                     If TempConfig.SSID = Config.SSID Then
-                        index = 8 + i * 180
+                        index = 8 + i * WLanNetworkAdapter.WZC_WLAN_CONFIG.size
                         Replaced = True
                         Exit For
                     End If
                 Next
                 If Replaced Then
-                    Array.Copy(Config.Data, 0, NewBytes, index, 180)
+                    Array.Copy(Config.Data, 0, NewBytes, index, WLanNetworkAdapter.WZC_WLAN_CONFIG.size)
                 Else
-                    ReDim Preserve NewBytes(Me.cb_rdStSSIDList + 180 - 1)
-                    Array.Copy(Config.Data, 0, NewBytes, Me.cb_rdStSSIDList, 180)
+                    ReDim Preserve NewBytes(Me.cb_rdStSSIDList + WLanNetworkAdapter.WZC_WLAN_CONFIG.size - 1)
+                    Array.Copy(Config.Data, 0, NewBytes, Me.cb_rdStSSIDList, WLanNetworkAdapter.WZC_WLAN_CONFIG.size)
                     NewBytes(0) = CByte(NewBytes(0) + 1)
                     NewBytes(4) = NewBytes(0)
                 End If

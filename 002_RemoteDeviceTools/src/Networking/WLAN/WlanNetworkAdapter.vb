@@ -67,7 +67,7 @@ Namespace Networking.WLAN
 
             ' Example: a 548-byte list gives (548 - 8) / 180 = 3. CInt rounds the quotient rather
             ' than truncating it.
-            Return CInt((Entry.cb_rdBSSIDList - 8) / 180)
+            Return CInt((Entry.cb_rdBSSIDList - 8) / WZC_WLAN_CONFIG.size)
         End Function
 
         ''' <summary>
