@@ -374,42 +374,42 @@ Public Class RDT
 
         '    // show that the default is for the name to remain empty (". = path only)
         '    // or redundant if there is more than one file returned.
-        ParseCmdLine("dir;" & sServerPath & ";*.txt;;\temp\dir" & testname.ToString() & "1.txt")
+        ParseCmdLine("dir;" & sServerPath & ";*.txt;;\temp\dir" & testname & "1.txt")
 
         '    // show the flags are being processed properly
-        ParseCmdLine("dir;" & sServerPath & ";*.txt;f;\temp\dir" & testname.ToString() & "2a.txt")
-        ParseCmdLine("dir;" & sServerPath & ";*.txt;d;\temp\dir" & testname.ToString() & "2b.txt")
+        ParseCmdLine("dir;" & sServerPath & ";*.txt;f;\temp\dir" & testname & "2a.txt")
+        ParseCmdLine("dir;" & sServerPath & ";*.txt;d;\temp\dir" & testname & "2b.txt")
 
         '    // verify modifiers work (D and S adn show all)
-        ParseCmdLine("dir;" & sServerPath & ";*.txt;fs;\temp\dir" & testname.ToString() & "3a.txt")
+        ParseCmdLine("dir;" & sServerPath & ";*.txt;fs;\temp\dir" & testname & "3a.txt")
 
-        ParseCmdLine("dir;" & sServerPath & ";*.txt;fsa;\temp\dir" & testname.ToString() & "4a.txt")
+        ParseCmdLine("dir;" & sServerPath & ";*.txt;fsa;\temp\dir" & testname & "4a.txt")
 
-        ParseCmdLine("dir;" & sServerPath & ";*.txt;fsac;\temp\dir" & testname.ToString() & "5a.txt")
+        ParseCmdLine("dir;" & sServerPath & ";*.txt;fsac;\temp\dir" & testname & "5a.txt")
 
         ' No "f" or "d" here, so the default of files plus directories does not apply.
-        ParseCmdLine("dir;" & sServerPath & ";*.txt;sac;\temp\dir" & testname.ToString() & "6.txt")
-        ParseCmdLine("dir;" & sServerPath & ";*.txt;fac;\temp\dir" & testname.ToString() & "7a.txt")
-        ParseCmdLine("dir;" & sServerPath & ";*.txt;fsc;\temp\dir" & testname.ToString() & "8a.txt")
+        ParseCmdLine("dir;" & sServerPath & ";*.txt;sac;\temp\dir" & testname & "6.txt")
+        ParseCmdLine("dir;" & sServerPath & ";*.txt;fac;\temp\dir" & testname & "7a.txt")
+        ParseCmdLine("dir;" & sServerPath & ";*.txt;fsc;\temp\dir" & testname & "8a.txt")
 
-        ParseCmdLine("dir;" & sServerPath & ";*.txt;sa;\temp\dir" & testname.ToString() & "9.txt")
+        ParseCmdLine("dir;" & sServerPath & ";*.txt;sa;\temp\dir" & testname & "9.txt")
 
         testname = "C"
         sServerPath = "\\filehost.example\SGNetShare"
         ' An empty flag field selects files plus directories.
-        ParseCmdLine("dir;" & sServerPath & ";O*;;\temp\dir" & testname.ToString() & "1.txt")
-        ParseCmdLine("dir;" & sServerPath & ";O*;f;\temp\dir" & testname.ToString() & "2a.txt")
-        ParseCmdLine("dir;" & sServerPath & ";O*;d;\temp\dir" & testname.ToString() & "2b.txt")
+        ParseCmdLine("dir;" & sServerPath & ";O*;;\temp\dir" & testname & "1.txt")
+        ParseCmdLine("dir;" & sServerPath & ";O*;f;\temp\dir" & testname & "2a.txt")
+        ParseCmdLine("dir;" & sServerPath & ";O*;d;\temp\dir" & testname & "2b.txt")
 
         '    '   // verify modifiers work (D and S adn show all)
-        ParseCmdLine("dir;" & sServerPath & ";O*;ds;\temp\dir" & testname.ToString() & "3b.txt")
-        ParseCmdLine("dir;" & sServerPath & ";O*;dsa;\temp\dir" & testname.ToString() & "4b.txt")
-        ParseCmdLine("dir;" & sServerPath & ";O*;dsac;\temp\dir" & testname.ToString() & "5b.txt")
-        ParseCmdLine("dir;" & sServerPath & ";O*;sac;\temp\dir" & testname.ToString() & "6.txt")
-        ParseCmdLine("dir;" & sServerPath & ";O*;dac;\temp\dir" & testname.ToString() & "7b.txt")
-        ParseCmdLine("dir;" & sServerPath & ";O*;dsc;\temp\dir" & testname.ToString() & "8b.txt")
+        ParseCmdLine("dir;" & sServerPath & ";O*;ds;\temp\dir" & testname & "3b.txt")
+        ParseCmdLine("dir;" & sServerPath & ";O*;dsa;\temp\dir" & testname & "4b.txt")
+        ParseCmdLine("dir;" & sServerPath & ";O*;dsac;\temp\dir" & testname & "5b.txt")
+        ParseCmdLine("dir;" & sServerPath & ";O*;sac;\temp\dir" & testname & "6.txt")
+        ParseCmdLine("dir;" & sServerPath & ";O*;dac;\temp\dir" & testname & "7b.txt")
+        ParseCmdLine("dir;" & sServerPath & ";O*;dsc;\temp\dir" & testname & "8b.txt")
 
-        ParseCmdLine("dir;" & sServerPath & ";O*;sa;\temp\dir" & testname.ToString() & "9.txt")
+        ParseCmdLine("dir;" & sServerPath & ";O*;sa;\temp\dir" & testname & "9.txt")
 
     End Function
 
@@ -573,7 +573,7 @@ Public Class RDT
                 ParseCmdLine = New ErrObj(ErrCodes.LocalFileSystem, "Fehler beim Schreiben der Ausgabedatei " & outfile)
                 Exit Function
             End Try
-            ParseCmdLine = (New ErrObj(ErrCodes.NoError))
+            ParseCmdLine = New ErrObj(ErrCodes.NoError)
         Else ' keine der Funktionen
             ' Reached for an unknown command, or for copy or dir with missing or empty arguments.
             ParseCmdLine = New ErrObj(ErrCodes.RDT_InvalidParam, "Funktion von RDT.exe nicht unterstützt oder unvollständige Parameterliste")
@@ -610,7 +610,7 @@ Public Class RDT
         SubKey = "\Software\IxveVik\GEHAMOBILE\RDT"
         ' The key is only opened, not created, so it must already exist. Otherwise a message box
         ' is shown and neither value is written.
-        lretval = RegOpenKeyEx(HKEY_CURRENT_USER, SubKey, 0&, 0&, hKey)
+        lretval = RegOpenKeyEx(HKEY_CURRENT_USER, SubKey, 0, 0, hKey)
 
         If (lretval <> 0) Then
             MsgBox("Der Registry-Schlüssel konnte nicht geöffnet werden: " & vbCrLf & SubKey, vbCritical + vbOKOnly, "Fehler")

@@ -233,10 +233,8 @@ Public Class Network
         NetRes.RemotePath = NetworkFolderPath
         Dim erg As Integer
 
-        Dim UseProfile As Int64 = -1
-        Dim p As IntPtr = New IntPtr(UseProfile)
         ' Flags of 0 leave out CONNECT_UPDATE_PROFILE, so the connection is not remembered.
-        erg = NetworkPInvokes.WNetAddConnection3(p, NetRes, Password, Username, 0)
+        erg = NetworkPInvokes.WNetAddConnection3(New IntPtr(-1), NetRes, Password, Username, 0)
 
         ' Must come after the native call, which reads the unmanaged path string.
         NetRes.CleanUp()

@@ -297,7 +297,7 @@ Public Class FileOp
                 Return New ErrObj(ErrCodes.PathNotFound)
             End If
 
-            Dim newDirPath As String = ParentDirectory & "\" & NewDir.TrimStart("\"c)
+            Dim newDirPath As String = ParentDirectory & "\" & NewDir
             Dim newDirInfo As New IO.DirectoryInfo(newDirPath)
             If newDirInfo.Exists Then
                 Return New ErrObj(ErrCodes.NoError)

@@ -190,7 +190,7 @@ Namespace Networking.VPN
                                 Return NetworkType.CellularPhone
                             End If
 
-                        ElseIf Adapter.Name.ToString = ConnStatus.DeviceType.ToString() And String.Compare(ConnStatus.DeviceName, "modem") = 0 Then
+                        ElseIf Adapter.Name = ConnStatus.DeviceType And String.Compare(ConnStatus.DeviceName, "modem") = 0 Then
                             Return NetworkType.CellularPhone
                         End If
                     End If
